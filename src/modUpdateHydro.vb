@@ -337,7 +337,7 @@ Module modUpdateHydro
       g_CLogMessage.LogMessageNew("Dialog left X = " & strText)
 
       ' Get Dialog Y
-      intErrTracker = 24
+      intErrTracker = 25
       Input(intFileNum, strText)
       CSys.StripTab(strText)
       InputParams.DialogTopY = CInt(strText)
@@ -1950,7 +1950,7 @@ Module modUpdateHydro
         Case ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString
           m_blnSoilsFieldIsNumeric = False
         Case Else
-          MsgBox("The type of the 'SoilCode' field in the soil shapefile" & vbCrLf & _
+          MsgBox("The type of the '" & InputParams.SoilsField & "' field in the soil shapefile" & vbCrLf & _
                  "should be character or decimal.  Please remedy this error and begin again." & vbCrLf & vbCrLf & _
                  "Filename: " & pSoilFClass.AliasName & vbCrLf & _
                  "Path: " & pDS.Workspace.PathName & vbCrLf & _

@@ -43,6 +43,7 @@ Public Class ValidationTests
   <InlineData("missing land use field", "The land use shapefile is missing the 'NoSuch' field.", "TempLuData")>
   <InlineData("integer land use code", "should be character or decimal", "TempLuData")>
   <InlineData("numeric sub basin ID", "The type of the 'SBId' field in the sub basins shapefile" & vbCrLf & "should be character.", "TempRainData")>
+  <InlineData("integer soils code", "The type of the 'HydGroup' field in the soil shapefile", "TempSoilData")>
   <InlineData("soils of lines", "The geometry type of the soils shapefile is not polygon.", "TempSoilData")>
   <InlineData("Tc of polygons", "The geometry type of the Tc shapefile is not polyline.", "")>
   Public Sub Update_StopsWithItsMessageOnAWrongShapefile(ByVal strCase As String, ByVal strMessage As String, _
@@ -66,6 +67,11 @@ Public Class ValidationTests
                          New DbfNumericInt32Field("SBId", 9)}, {Box(0, 300), "01", 1})
           WriteShapefile(strFolder, "rainfall", ShapeType.Polygon, {New DbfCharacterField("RainCode", 10)}, {Box(0, 300), "X"})
           UpdateRainfall(InputParams, New ProgressBar)
+        Case "integer soils code"
+          WriteSubBasins(strFolder)
+          WriteShapefile(strFolder, "soils", ShapeType.Polygon, {New DbfNumericInt32Field("HydGroup", 4)}, {Box(0, 300), 1})
+          InputParams.SoilsField = "HydGroup"
+          UpdateSoils(InputParams, New ProgressBar)
         Case "soils of lines"
           WriteSubBasins(strFolder)
           WriteShapefile(strFolder, "soils", ShapeType.PolyLine, {New DbfCharacterField("SoilCode", 10)}, {Line(0, 0, 10, 10), "A"})
