@@ -108,7 +108,7 @@ Friend Module TestData
 
   ''' <summary>
   ''' Closes each message box as it opens, from a timer that ticks inside the box's modal loop,
-  ''' and keeps its text.
+  ''' and keeps its text (Mono's message box form holds it in msgbox_text).
   ''' </summary>
   Friend Class MessageBoxes
     Implements IDisposable
