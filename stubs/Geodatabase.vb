@@ -420,10 +420,14 @@ Namespace ESRI.ArcGIS.Geodatabase
                            End Function)
     End Function
 
-    Friend Sub Store(ByVal pRow As RowClass)
+    Private Sub CopyValues(ByVal pRow As RowClass, ByVal pDataRow As DataRow)
       For intIdx As Integer = 0 To m_DbfFields.Count - 1
-        pRow.DataRow(intIdx) = If(pRow.Value(intIdx), DBNull.Value)
+        pDataRow(intIdx) = If(pRow.Value(intIdx), DBNull.Value)
       Next
+    End Sub
+
+    Friend Sub Store(ByVal pRow As RowClass)
+      CopyValues(pRow, pRow.DataRow)
       Save()
     End Sub
 
@@ -433,14 +437,12 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Sub
 
     Friend Sub Append(ByVal pRows As List(Of RowClass))
-      Dim values() As Object
+      Dim pDataRow As DataRow
 
       For Each pRow As RowClass In pRows
-        ReDim values(m_DbfFields.Count)
-        For intIdx As Integer = 0 To m_DbfFields.Count - 1
-          values(intIdx) = If(pRow.Value(intIdx), DBNull.Value)
-        Next
-        m_Data.Rows.Add(values)
+        pDataRow = m_Data.NewRow()
+        CopyValues(pRow, pDataRow)
+        m_Data.Rows.Add(pDataRow)
       Next
       Save()
     End Sub
