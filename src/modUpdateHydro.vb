@@ -791,7 +791,7 @@ Module modUpdateHydro
     Dim pTableFields As ESRI.ArcGIS.Geodatabase.IFields
     Dim intAreaIdx As Integer
     Dim blnFirstTime As Boolean
-    Dim lngTempArea As Integer
+    Dim lngTempArea As Long
     Dim pIntersectArea As ESRI.ArcGIS.Geometry.IArea
     Dim pSupplementIdx As Integer
 
@@ -946,7 +946,7 @@ Module modUpdateHydro
           intErrTracker = 112
           pIntersectArea = unionGeometry
           intErrTracker = 113
-          ' lngTempArea is an Integer, so the intersected area is rounded to a whole number in the
+          ' lngTempArea is a Long, so the intersected area is rounded to a whole number in the
           ' units of the spatial reference. For example, 1520.6 is stored as 1521.
           lngTempArea = pIntersectArea.Area                     ' area of intersected land use/sub basin polygon
 
@@ -1228,7 +1228,7 @@ Module modUpdateHydro
     Dim pTable As ESRI.ArcGIS.Geodatabase.ITable
     Dim pTableFields As ESRI.ArcGIS.Geodatabase.IFields
     Dim pSvInsertRowCursor As ESRI.ArcGIS.Geodatabase.ICursor
-    Dim lngTempArea As Integer
+    Dim lngTempArea As Long
     Dim intRainfallFieldIdx As Integer
     Dim intSBsIdFieldIdx As Integer
     Dim intBasinIdIdx As Integer
@@ -1691,7 +1691,7 @@ Module modUpdateHydro
     Dim pTable As ESRI.ArcGIS.Geodatabase.ITable
     Dim pTableFields As ESRI.ArcGIS.Geodatabase.IFields
     Dim pSvInsertRowCursor As ESRI.ArcGIS.Geodatabase.ICursor
-    Dim lngTempArea As Integer
+    Dim lngTempArea As Long
     Dim intSoilFieldIdx As Integer
     Dim intSBsIdFieldIdx As Integer
     Dim intBasinIdIdx As Integer
@@ -2899,10 +2899,10 @@ Module modUpdateHydro
         pFieldEdit = pField
         With pFieldEdit
           .Name_2 = m_strSupplement
-          ' Copies the source field's length and type so that the typed values written in
+          ' Copies the source field's length, scale and type so that the typed values written in
           ' UpdateLandUse fit.
           .Length_2 = pSuppField.Length
-          .Scale_2 = 0
+          .Scale_2 = pSuppField.Scale
           .Type_2 = pSuppField.Type
         End With
         pFieldsEdit.Field_2(4) = pField
@@ -3117,7 +3117,7 @@ Module modUpdateHydro
         With pFieldEdit
           .Name_2 = m_strSupplement
           .Length_2 = pSuppField.Length
-          .Scale_2 = 0
+          .Scale_2 = pSuppField.Scale
           .Type_2 = pSuppField.Type
         End With
         pFieldsEdit.Field_2(4) = pField

@@ -44,6 +44,26 @@ Public Class UpdateTests
   End Sub
 
   <Fact>
+  Public Sub UpdateLandUse_KeepsAreasPastTwoBillionAndTheSupplementsDecimals()
+    Dim InputParams As CInputParams = Nothing
+    Dim strFolder As String = NewRun(InputParams)
+    Dim row As Dictionary(Of String, Object)
+
+    WriteShapefile(strFolder, "subbasins", ShapeType.Polygon, {New DbfCharacterField("BasinId", 2), New DbfCharacterField("SBId", 10)}, _
+                   {Box(0, 100000, 0, 100000), "01", "B1"})
+    WriteShapefile(strFolder, "landuse", ShapeType.Polygon, _
+                   {New DbfCharacterField("LuCode", 10), New DbfNumericDoubleField("Supplement", 8, 3)}, _
+                   {Box(0, 100000, 0, 100000), "a", 0.125})
+
+    UpdateLandUse(InputParams, New ProgressBar)
+
+    Assert.True(g_blnNoErrors)
+    row = Assert.Single(ReadTable(strFolder, "TempLuData"))
+    Assert.Equal(10000000000.0, CDbl(row("AreaSF")))
+    Assert.Equal(0.125, CDbl(row("Supplement")))
+  End Sub
+
+  <Fact>
   Public Sub UpdateSoils_WritesTempSoilData()
     Dim InputParams As CInputParams = Nothing
     Dim strFolder As String = NewRun(InputParams)
@@ -83,7 +103,7 @@ Public Class UpdateTests
     WriteSubBasins(strFolder)
     WriteShapefile(strFolder, "rainfall", ShapeType.Polygon, _
                    {New DbfCharacterField("RainCode", 10), New DbfNumericDoubleField("Supplement", 12, 2)}, _
-                   {Box(0, 150), "X", 1.0}, {Box(150, 300), "Y", 2.0})
+                   {Box(0, 150), "X", 1.5}, {Box(150, 300), "Y", 2.25})
 
     UpdateRainfall(InputParams, New ProgressBar)
 
@@ -91,7 +111,7 @@ Public Class UpdateTests
     rows = ReadTable(strFolder, "TempRainData")
     Assert.Equal({"B1 X 10000", "B2 X 5000", "B2 Y 5000", "B3 Y 10000"}, Summary(rows, "RainCode"))
     Assert.Equal({"01", "01", "01", "02"}, rows.Select(Function(r) CStr(r("BasinId"))).ToArray())
-    Assert.Equal({1.0, 1.0, 2.0, 2.0}, rows.Select(Function(r) CDbl(r("Supplement"))).ToArray())
+    Assert.Equal({1.5, 1.5, 2.25, 2.25}, rows.Select(Function(r) CDbl(r("Supplement"))).ToArray())
   End Sub
 
   <Fact>
