@@ -346,7 +346,7 @@ Module modUpdateHydro
 
       ' Close.
       intErrTracker = 26
-      ' Reached only when every value was read. After an exception the catch blocks run instead.
+      ' Reached only when every value was read. After an exception the catch blocks close it.
       FileClose(intFileNum)
 
       g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.LoadData"
@@ -358,6 +358,7 @@ Module modUpdateHydro
       g_CLogMessage.LogMessageNew("COM exception: " & excep.ErrorCode.ToString _
             & ", " & excep.Message & ": intErrTracker = " & intErrTracker)
       g_blnNoErrors = False
+      FileClose(intFileNum)
 
     Catch excep As System.Exception
 
@@ -365,6 +366,7 @@ Module modUpdateHydro
       g_CLogMessage.LogMessageNew("System exception: " & excep.Message _
             & ": intErrTracker = " & intErrTracker)
       g_blnNoErrors = False
+      FileClose(intFileNum)
 
     End Try
 
@@ -983,6 +985,10 @@ Module modUpdateHydro
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSmallInteger Then
                 .Value(intSupplementIndex) = _
                     CShort(lucodeFeature.Value(pSupplementIdx))
+              ElseIf pSupplementField.Type = _
+              ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString Then
+                .Value(intSupplementIndex) = _
+                    CStr(lucodeFeature.Value(pSupplementIdx))
               End If
             End If
           End With
@@ -1413,6 +1419,10 @@ Module modUpdateHydro
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSmallInteger Then
                 .Value(intSupplementIndex) = _
                     CShort(pFeature2.Value(intSupplementIdx))
+              ElseIf pRainFieldType.Type = _
+              ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString Then
+                .Value(intSupplementIndex) = _
+                    CStr(pFeature2.Value(intSupplementIdx))
               End If
             End If
           End With
