@@ -1214,7 +1214,7 @@ Module modUpdateHydro
     ' of the major basin. Each row takes the BasinId of its own sub basin, and the results go to
     ' TempRainData.
     Dim blnSupplement As Boolean
-    Dim pCSystem As cvlGIS.CGDB
+    Dim CGDB As cvlGIS.CGDB
     Dim pCGeometry As cvlGIS.CGeometry
     Dim pSubBasinsFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
     Dim pRainFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
@@ -1255,14 +1255,14 @@ Module modUpdateHydro
       g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.UpdateRainfall"
       g_CLogMessage.LogMessageNew("Entering")
       intErrTracker = 1
-      pCSystem = New cvlGIS.CGDB(g_CLogMessage.CallingFunction, g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
+      CGDB = New cvlGIS.CGDB(g_CLogMessage.CallingFunction, g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
       pCGeometry = New cvlGIS.CGeometry(g_CLogMessage.CallingFunction, g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
 
       ' Open the rainfall and sub basins shapefiles.
-      pRainFClass = pCSystem.OpenFClassFromShapefile(InputParams.RainFolderPath, _
-                                                     InputParams.RainShapefileName)
-      pSubBasinsFClass = pCSystem.OpenFClassFromShapefile(InputParams.SubBasinsFolderPath, _
-                                                          InputParams.SubBasinsShapefileName)
+      pRainFClass = CGDB.OpenFClassFromShapefile(InputParams.RainFolderPath, _
+                                                 InputParams.RainShapefileName)
+      pSubBasinsFClass = CGDB.OpenFClassFromShapefile(InputParams.SubBasinsFolderPath, _
+                                                      InputParams.SubBasinsShapefileName)
 
       ' Validate the information in the input shapefiles.
       If ValidateRainfall(InputParams, pRainFClass, pSubBasinsFClass) = False Then
@@ -1311,8 +1311,8 @@ Module modUpdateHydro
       ' Set up the table and the cursor.
       intErrTracker = 4
       pTableFields = SetupRainfallFields(blnSupplement, pRainFieldType)
-      pTable = pCSystem.CreateDBFTable(Nothing, InputParams.OutputFolderPath, _
-                                       m_strTempRainData, pTableFields)
+      pTable = CGDB.CreateDBFTable(Nothing, InputParams.OutputFolderPath, _
+                                   m_strTempRainData, pTableFields)
       pSvInsertRowCursor = pTable.Insert(True)
       pRowBuffer = pTable.CreateRowBuffer
 
@@ -1680,7 +1680,7 @@ Module modUpdateHydro
 
     ' Builds TempSoilData like UpdateLandUse for the selected major basin, without a Supplement
     ' column. It can be cancelled between sub basins.
-    Dim pCSystem As cvlGIS.CGDB
+    Dim CGDB As cvlGIS.CGDB
     Dim pCGeometry As cvlGIS.CGeometry
     Dim pSubBasinsFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
     Dim pSoilFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
@@ -1718,14 +1718,14 @@ Module modUpdateHydro
       g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.UpdateSoils"
       g_CLogMessage.LogMessageNew("Entering")
       intErrTracker = 1
-      pCSystem = New cvlGIS.CGDB(g_CLogMessage.CallingFunction, g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
+      CGDB = New cvlGIS.CGDB(g_CLogMessage.CallingFunction, g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
       pCGeometry = New cvlGIS.CGeometry(g_CLogMessage.CallingFunction, g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
 
       ' Open the soils and sub basins shapefiles.
-      pSoilFClass = pCSystem.OpenFClassFromShapefile(InputParams.SoilsFolderPath, _
-                                                     InputParams.SoilsShapefileName)
-      pSubBasinsFClass = pCSystem.OpenFClassFromShapefile(InputParams.SubBasinsFolderPath, _
-                                                          InputParams.SubBasinsShapefileName)
+      pSoilFClass = CGDB.OpenFClassFromShapefile(InputParams.SoilsFolderPath, _
+                                                 InputParams.SoilsShapefileName)
+      pSubBasinsFClass = CGDB.OpenFClassFromShapefile(InputParams.SubBasinsFolderPath, _
+                                                      InputParams.SubBasinsShapefileName)
 
       ' Validate the information in the input shapefiles.
       If ValidateSoils(InputParams, pSoilFClass, pSubBasinsFClass) = False Then
@@ -1763,8 +1763,8 @@ Module modUpdateHydro
       ' Set up the table and the cursor.
       intErrTracker = 4
       pTableFields = SetupSoilFields()
-      pTable = pCSystem.CreateDBFTable(Nothing, InputParams.OutputFolderPath, _
-                                       m_strTempSoilData, pTableFields)
+      pTable = CGDB.CreateDBFTable(Nothing, InputParams.OutputFolderPath, _
+                                   m_strTempSoilData, pTableFields)
       pSvInsertRowCursor = pTable.Insert(True)
       pRowBuffer = pTable.CreateRowBuffer
 
@@ -2066,7 +2066,7 @@ Module modUpdateHydro
     ' Updates the Tc shapefile in place. Each line gets its length and, when it lies inside a sub
     ' basin, that sub basin's BasinId and sub basin ID. Changes are written through the update
     ' cursor one feature at a time.
-    Dim pCSystem As cvlGIS.CGDB
+    Dim CGDB As cvlGIS.CGDB
     Dim pSubBasinsFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
     Dim pTcFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
     Dim pSpatialFilter As ESRI.ArcGIS.Geodatabase.ISpatialFilter
@@ -2091,14 +2091,14 @@ Module modUpdateHydro
       g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.UpdateTc"
       g_CLogMessage.LogMessageNew("Entering")
       intErrTracker = 1
-      pCSystem = New cvlGIS.CGDB(g_CLogMessage.CallingFunction, _
-                                 g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
+      CGDB = New cvlGIS.CGDB(g_CLogMessage.CallingFunction, _
+                             g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
 
       ' Open the Tc and sub basins shapefiles.
-      pTcFClass = pCSystem.OpenFClassFromShapefile(InputParams.TcFolderPath, _
-                                                   InputParams.TcShapefileName)
-      pSubBasinsFClass = pCSystem.OpenFClassFromShapefile(InputParams.SubBasinsFolderPath, _
-                                                          InputParams.SubBasinsShapefileName)
+      pTcFClass = CGDB.OpenFClassFromShapefile(InputParams.TcFolderPath, _
+                                               InputParams.TcShapefileName)
+      pSubBasinsFClass = CGDB.OpenFClassFromShapefile(InputParams.SubBasinsFolderPath, _
+                                                      InputParams.SubBasinsShapefileName)
 
       ' Validate the information in the input shapefiles.
       If ValidateTc(InputParams, pTcFClass, pSubBasinsFClass) = False Then
@@ -2419,7 +2419,7 @@ Module modUpdateHydro
 
     ' Writes each polygon's own area into its AreaSF field, for every feature in the sub basins
     ' shapefile.
-    Dim pCSystem As cvlGIS.CGDB
+    Dim CGDB As cvlGIS.CGDB
     Dim pSubBasinsFClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
     Dim pArea As ESRI.ArcGIS.Geometry.IArea
     Dim dblAreaSF As Double
@@ -2434,10 +2434,10 @@ Module modUpdateHydro
       g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.UpdateSubBasins"
       g_CLogMessage.LogMessageNew("Entering")
       intErrTracker = 1
-      pCSystem = New cvlGIS.CGDB(g_CLogMessage.CallingFunction, g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
+      CGDB = New cvlGIS.CGDB(g_CLogMessage.CallingFunction, g_CLogMessage.LogCategory, g_CLogMessage.LogPath)
 
       ' Open the sub basins shapefile.
-      pSubBasinsFClass = pCSystem.OpenFClassFromShapefile(InputParams.SubBasinsFolderPath, InputParams.SubBasinsShapefileName)
+      pSubBasinsFClass = CGDB.OpenFClassFromShapefile(InputParams.SubBasinsFolderPath, InputParams.SubBasinsShapefileName)
 
       ' Validate the information in the input shapefile.
       If ValidateSubBasins(InputParams, pSubBasinsFClass) = False Then
