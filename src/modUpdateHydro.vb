@@ -784,7 +784,7 @@ Module modUpdateHydro
     Dim sbsIdIdx As Integer
     Dim intErrTracker As Int32
     Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor
-    Dim strDeterminedValue As String
+    Dim strSubBasinId As String
     Dim intSupplementIndex As Integer
     Dim pSupplementField As ESRI.ArcGIS.Geodatabase.IField
     Dim pRowBuffer As ESRI.ArcGIS.Geodatabase.IRowBuffer
@@ -902,10 +902,10 @@ Module modUpdateHydro
         ' Store the current sub basin ID (needed later).
         intErrTracker = 8
         ' ValidateLandUse has checked that this field is text.
-        strDeterminedValue = sbsFeature.Value(intSBsIdFldIdx)
+        strSubBasinId = sbsFeature.Value(intSBsIdFldIdx)
         ' IDs are kept in the order they are met, and SumRemoveDuplicates queries the table once
         ' per entry.
-        scSbsIds.Add(strDeterminedValue)
+        scSbsIds.Add(strSubBasinId)
 
         ' Get the sub basin geometry.
         sbsGeoPolygon = sbsFeature.ShapeCopy
@@ -958,7 +958,7 @@ Module modUpdateHydro
             ' Every row carries the major basin ID from the settings. The BasinId filter above
             ' makes it equal to the sub basin's own value.
             .Value(basinIdIdx) = strMajorBasinId               ' Major Basin Id
-            .Value(sbsIdIdx) = strDeterminedValue              ' Sub Basin Id number
+            .Value(sbsIdIdx) = strSubBasinId                   ' Sub Basin Id number
             If m_blnLandUseFieldIsNumeric = True Then
               .Value(lucodeIdx) = lucodeValueNum                 ' land use code value
             Else
@@ -1245,7 +1245,7 @@ Module modUpdateHydro
     Dim intSupplementIndex As Integer
     Dim pRainFieldType As ESRI.ArcGIS.Geodatabase.IField
     Dim blnFirstTime As Boolean
-    Dim strDeterminedValue As String
+    Dim strBasinId As String
     Dim intErrTracker As Int32
     Dim pIntersectArea As ESRI.ArcGIS.Geometry.IArea
     Dim intSupplementIdx As Integer
@@ -1342,7 +1342,7 @@ Module modUpdateHydro
         ' Store the current sub basin ID (needed later).
         intErrTracker = 8
         ' Read from the sub basin itself, so rows of different major basins can share the table.
-        strDeterminedValue = pFeature1.Value(intBasinIdIdx)
+        strBasinId = pFeature1.Value(intBasinIdIdx)
         strSubBasinId = pFeature1.Value(intSBsIdFieldIdx)
         pSubBasinIds.Add(strSubBasinId)
 
@@ -1388,7 +1388,7 @@ Module modUpdateHydro
           ' Set the feature buffer's values.
           intErrTracker = 12
           With pRowBuffer
-            .Value(intTableBasinIdIdx) = strDeterminedValue ' Major Basin Id number
+            .Value(intTableBasinIdIdx) = strBasinId ' Major Basin Id number
             intErrTracker = 210
             .Value(intSubBasinIdIdx) = strSubBasinId     ' Sub Basin Id number
             If m_blnRainfallFieldIsNumeric = True Then
@@ -1709,7 +1709,7 @@ Module modUpdateHydro
     Dim intSoilIdx As Integer
     Dim intAreaIdx As Integer
     Dim blnFirstTime As Boolean
-    Dim strDeterminedValue As String
+    Dim strSubBasinId As String
     Dim intErrTracker As Int32
     Dim pIntersectArea As ESRI.ArcGIS.Geometry.IArea
 
@@ -1797,8 +1797,8 @@ Module modUpdateHydro
 
         ' Store the current sub basin ID (needed later).
         intErrTracker = 8
-        strDeterminedValue = pFeature1.Value(intSBsIdFieldIdx)
-        pSubBasinIds.Add(strDeterminedValue)
+        strSubBasinId = pFeature1.Value(intSBsIdFieldIdx)
+        pSubBasinIds.Add(strSubBasinId)
 
         ' Get the geometry from the feature buffer.
         pGeometry1 = pFeature1.ShapeCopy
@@ -1840,7 +1840,7 @@ Module modUpdateHydro
           intErrTracker = 12
           With pRowBuffer
             .Value(intBasinIdIdx) = strMajorBasinId      ' Major Basin Id number
-            .Value(intSubBasinIdIdx) = strDeterminedValue    ' Sub Basin Id number
+            .Value(intSubBasinIdIdx) = strSubBasinId    ' Sub Basin Id number
             If m_blnSoilsFieldIsNumeric = True Then
               .Value(intSoilIdx) = dblNumberValue        ' soils code value
             Else
