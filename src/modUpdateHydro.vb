@@ -771,7 +771,7 @@ Module modUpdateHydro
     Dim sbsFeature As ESRI.ArcGIS.Geodatabase.IFeature
     Dim lucodeFeatureCursor As ESRI.ArcGIS.Geodatabase.IFeatureCursor
     Dim lucodeFeature As ESRI.ArcGIS.Geodatabase.IFeature
-    Dim unionGeometry As ESRI.ArcGIS.Geometry.IGeometry
+    Dim intersectGeometry As ESRI.ArcGIS.Geometry.IGeometry
     Dim lucodeGeometry As ESRI.ArcGIS.Geometry.IGeometry
     Dim scSbsIds As System.Collections.Specialized.StringCollection
     Dim lucodeValueNum As Double
@@ -795,7 +795,7 @@ Module modUpdateHydro
     Dim blnFirstTime As Boolean
     Dim lngTempArea As Long
     Dim pIntersectArea As ESRI.ArcGIS.Geometry.IArea
-    Dim pSupplementIdx As Integer
+    Dim intSupplementIdx As Integer
 
     Try
 
@@ -847,15 +847,15 @@ Module modUpdateHydro
       ' Get the field index values.
       intErrTracker = 3
       intLUcodeFldIdx = pLandUseFClass.FindField(InputParams.LandUseField)
-      pSupplementIdx = pLandUseFClass.FindField(m_strSupplement)
+      intSupplementIdx = pLandUseFClass.FindField(m_strSupplement)
       ' FindField returns -1 when the column is absent. Supplement is optional, and its presence
       ' decides whether the output table gets a fifth field.
-      If pSupplementIdx = -1 Then
+      If intSupplementIdx = -1 Then
         blnSupplement = False
         pSupplementField = Nothing
       Else
         blnSupplement = True
-        pSupplementField = pLandUseFClass.Fields.Field(pSupplementIdx)
+        pSupplementField = pLandUseFClass.Fields.Field(intSupplementIdx)
       End If
       intSBsIdFldIdx = pSubBasinsFClass.FindField(InputParams.SubBasinsField)
 
@@ -941,12 +941,12 @@ Module modUpdateHydro
           ' Intersect the geodatabase polygons.
           intErrTracker = 110
           ' A 2-dimensional result is requested so that it can be read through IArea below.
-          unionGeometry = CGeometry.IntersectCvl(sbsGeoPolygon, lucodeGeometry, _
+          intersectGeometry = CGeometry.IntersectCvl(sbsGeoPolygon, lucodeGeometry, _
                             ESRI.ArcGIS.Geometry.esriGeometryDimension.esriGeometry2Dimension, False)
 
           ' Get the area of the intersected land use/sub basin polygon.
           intErrTracker = 112
-          pIntersectArea = unionGeometry
+          pIntersectArea = intersectGeometry
           intErrTracker = 113
           ' lngTempArea is a Long, so the intersected area is rounded to a whole number in the
           ' units of the spatial reference. For example, 1520.6 is stored as 1521.
@@ -972,23 +972,23 @@ Module modUpdateHydro
               If pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble Then
                 .Value(intSupplementIndex) = _
-                    CDbl(lucodeFeature.Value(pSupplementIdx))
+                    CDbl(lucodeFeature.Value(intSupplementIdx))
               ElseIf pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSingle Then
                 .Value(intSupplementIndex) = _
-                    CSng(lucodeFeature.Value(pSupplementIdx))
+                    CSng(lucodeFeature.Value(intSupplementIdx))
               ElseIf pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger Then
                 .Value(intSupplementIndex) = _
-                    CInt(lucodeFeature.Value(pSupplementIdx))
+                    CInt(lucodeFeature.Value(intSupplementIdx))
               ElseIf pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSmallInteger Then
                 .Value(intSupplementIndex) = _
-                    CShort(lucodeFeature.Value(pSupplementIdx))
+                    CShort(lucodeFeature.Value(intSupplementIdx))
               ElseIf pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString Then
                 .Value(intSupplementIndex) = _
-                    CStr(lucodeFeature.Value(pSupplementIdx))
+                    CStr(lucodeFeature.Value(intSupplementIdx))
               End If
             End If
           End With
@@ -1243,7 +1243,7 @@ Module modUpdateHydro
     Dim intRainfallIdx As Integer
     Dim intAreaIdx As Integer
     Dim intSupplementIndex As Integer
-    Dim pRainFieldType As ESRI.ArcGIS.Geodatabase.IField
+    Dim pSupplementField As ESRI.ArcGIS.Geodatabase.IField
     Dim blnFirstTime As Boolean
     Dim strBasinId As String
     Dim intErrTracker As Int32
@@ -1300,17 +1300,17 @@ Module modUpdateHydro
       intSupplementIdx = pRainFClass.FindField(m_strSupplement)
       If intSupplementIdx = -1 Then
         blnSupplement = False
-        pRainFieldType = Nothing
+        pSupplementField = Nothing
       Else
         blnSupplement = True
-        pRainFieldType = pRainFClass.Fields.Field(intSupplementIdx)
+        pSupplementField = pRainFClass.Fields.Field(intSupplementIdx)
       End If
       intBasinIdIdx = pSubBasinsFClass.FindField(m_strBasinId)
       intSBsIdFieldIdx = pSubBasinsFClass.FindField(InputParams.SubBasinsField)
 
       ' Set up the table and the cursor.
       intErrTracker = 4
-      pTableFields = SetupRainfallFields(blnSupplement, pRainFieldType)
+      pTableFields = SetupRainfallFields(blnSupplement, pSupplementField)
       pTable = CGDB.CreateDBFTable(Nothing, InputParams.OutputFolderPath, _
                                    m_strTempRainData, pTableFields)
       pSvInsertRowCursor = pTable.Insert(True)
@@ -1403,23 +1403,23 @@ Module modUpdateHydro
             If blnSupplement = True Then
               intErrTracker = 13
               ' The value is converted to the Supplement column's own type, as for land use.
-              If pRainFieldType.Type = _
+              If pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble Then
                 .Value(intSupplementIndex) = _
                     CDbl(pFeature2.Value(intSupplementIdx))
-              ElseIf pRainFieldType.Type = _
+              ElseIf pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSingle Then
                 .Value(intSupplementIndex) = _
                     CSng(pFeature2.Value(intSupplementIdx))
-              ElseIf pRainFieldType.Type = _
+              ElseIf pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger Then
                 .Value(intSupplementIndex) = _
                     CInt(pFeature2.Value(intSupplementIdx))
-              ElseIf pRainFieldType.Type = _
+              ElseIf pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSmallInteger Then
                 .Value(intSupplementIndex) = _
                     CShort(pFeature2.Value(intSupplementIdx))
-              ElseIf pRainFieldType.Type = _
+              ElseIf pSupplementField.Type = _
               ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString Then
                 .Value(intSupplementIndex) = _
                     CStr(pFeature2.Value(intSupplementIdx))
