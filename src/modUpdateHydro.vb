@@ -2529,12 +2529,12 @@ Module modUpdateHydro
     ' table must already be flushed, because this routine searches it.
     Dim blnRemoveOption As Boolean
     Dim blnFirstTime As Boolean
-    Dim vecSubBasinIds As Collection
+    Dim vecTargetValues As Collection
     Dim vecDuplicates As Collection
     Dim vecUnique As Collection
     Dim CSystem As cvlGIS.CSystem
     Dim dblTempArea As Double
-    Dim dblLuArea As Double
+    Dim dblSumArea As Double
     Dim intCount As Integer
     Dim intDuplicateCnt As Integer
     Dim intIdx As Integer
@@ -2545,7 +2545,7 @@ Module modUpdateHydro
     Dim strSubBasinId As String
     Dim strDuplicate As String
     Dim strSBIdWhere As String
-    Dim strVRWhere As String
+    Dim strTargetWhere As String
     Dim intTargetIdx As Integer
     Dim intAreaIdx As Integer
     Dim intErrTracker As Int32
@@ -2583,7 +2583,7 @@ Module modUpdateHydro
         pRow = pCursor.NextRow
 
         ' Add the desired field to the vector.
-        vecSubBasinIds = New Collection
+        vecTargetValues = New Collection
         While Not pRow Is Nothing
 
           ' Save the target field value.
@@ -2593,7 +2593,7 @@ Module modUpdateHydro
           strDuplicate = pRow.Value(intTargetIdx)
           ' Added with no key, so equal codes are kept as separate entries for the duplicate
           ' search.
-          vecSubBasinIds.Add(strDuplicate, Nothing, Nothing, Nothing)
+          vecTargetValues.Add(strDuplicate, Nothing, Nothing, Nothing)
           pRow = pCursor.NextRow
         End While
 
@@ -2601,7 +2601,7 @@ Module modUpdateHydro
         intErrTracker = 6
         vecDuplicates = New Collection
         ' blnRemoveOption is never assigned here, so False is passed.
-        vecUnique = CSystem.RemoveStringDuplicates(vecSubBasinIds, _
+        vecUnique = CSystem.RemoveStringDuplicates(vecTargetValues, _
                                                    blnRemoveOption, vecDuplicates)
 
         ' If there are no duplicates, continue.
@@ -2618,7 +2618,7 @@ Module modUpdateHydro
             strSBIdWhere = m_strSubBasinId & " = '" & Replace(strSubBasinId, "'", "''") & "'"
 
             intErrTracker = 9
-            strVRWhere = ""
+            strTargetWhere = ""
             ' Numeric codes go into the clause unquoted, and text codes are quoted with inner
             ' quotes doubled. The flag must match how the code column was created. Each
             ' DuplicateType member needs its own Case here.
@@ -2626,29 +2626,29 @@ Module modUpdateHydro
               Case DuplicateType.LandUse
                 ' Build the where clause for the land use code value.
                 If m_blnLandUseFieldIsNumeric = True Then
-                  strVRWhere = strTargetField & " = " & strDuplicate
+                  strTargetWhere = strTargetField & " = " & strDuplicate
                 Else
-                  strVRWhere = strTargetField & " = '" & Replace(strDuplicate, "'", "''") & "'"
+                  strTargetWhere = strTargetField & " = '" & Replace(strDuplicate, "'", "''") & "'"
                 End If
               Case DuplicateType.Soils
                 ' Build the where clause for the soil type value.
                 If m_blnSoilsFieldIsNumeric = True Then
-                  strVRWhere = strTargetField & " = " & strDuplicate
+                  strTargetWhere = strTargetField & " = " & strDuplicate
                 Else
-                  strVRWhere = strTargetField & " = '" & Replace(strDuplicate, "'", "''") & "'"
+                  strTargetWhere = strTargetField & " = '" & Replace(strDuplicate, "'", "''") & "'"
                 End If
               Case DuplicateType.Rainfall
                 ' Build the where clause for the rainfall code value.
                 If m_blnRainfallFieldIsNumeric = True Then
-                  strVRWhere = strTargetField & " = " & strDuplicate
+                  strTargetWhere = strTargetField & " = " & strDuplicate
                 Else
-                  strVRWhere = strTargetField & " = '" & Replace(strDuplicate, "'", "''") & "'"
+                  strTargetWhere = strTargetField & " = '" & Replace(strDuplicate, "'", "''") & "'"
                 End If
             End Select
 
             ' Get the records with duplicate target values but
             ' for the current sub basin id.
-            pFilter.WhereClause = strSBIdWhere & " AND " & strVRWhere
+            pFilter.WhereClause = strSBIdWhere & " AND " & strTargetWhere
             intCount = pTable.RowCount(pFilter)
             intErrTracker = 10
             ' The areas are totalled in a separate read pass because the total must be known
@@ -2658,12 +2658,12 @@ Module modUpdateHydro
             ' Read all records with the duplicate value,
             ' summing their areas for entry in the first record.
             pRow = pCursor.NextRow
-            dblLuArea = 0
+            dblSumArea = 0
             While Not pRow Is Nothing
               intErrTracker = 11
               ' CDbl on a DBNull area raises an exception that ends the merge.
               dblTempArea = CDbl(pRow.Value(intAreaIdx))
-              dblLuArea = dblLuArea + dblTempArea
+              dblSumArea = dblSumArea + dblTempArea
               pRow = pCursor.NextRow
             End While
 
@@ -2680,7 +2680,7 @@ Module modUpdateHydro
               ' Update and save the first record, delete the rest.
               If intDuplicateCnt = 1 Then
                 intErrTracker = 14
-                pRow.Value(intAreaIdx) = dblLuArea
+                pRow.Value(intAreaIdx) = dblSumArea
                 ' With rows of 300, 450 and 250, this row now holds 1000, and the two rows after
                 ' it are deleted below.
                 pCursor.UpdateRow(pRow)
