@@ -1496,7 +1496,7 @@ Module modUpdateHydro
     Dim RainGeoType As ESRI.ArcGIS.Geometry.esriGeometryType
     Dim SubGeoType As ESRI.ArcGIS.Geometry.esriGeometryType
     Dim strRainField As String
-    Dim strBasinAlias As String
+    Dim strSubBasinsAlias As String
     Dim strSubField As String
 
     Try
@@ -1512,7 +1512,7 @@ Module modUpdateHydro
       RainGeoType = pRainfallFClass.ShapeType
       SubGeoType = pSubBasinsFClass.ShapeType
       strRainField = InputParams.RainField
-      strBasinAlias = pSubBasinsFClass.AliasName
+      strSubBasinsAlias = pSubBasinsFClass.AliasName
       strSubField = InputParams.SubBasinsField
 
       intErrTracker = 2
@@ -1576,11 +1576,11 @@ Module modUpdateHydro
       If SubGeoType <> ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon Then
         MsgBox("The geometry type of the sub basins shapefile is not polygon." & vbCrLf & _
                "Please remedy this error and begin again." & vbCrLf & vbCrLf & _
-               "Filename: " & strBasinAlias & vbCrLf & _
+               "Filename: " & strSubBasinsAlias & vbCrLf & _
                "Path: " & pDS.Workspace.PathName, _
                MsgBoxStyle.Exclamation, "Sub Basins Shapefile")
         g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.ValidateRainfall"
-        g_CLogMessage.LogMessageNew("Error: " & strBasinAlias & _
+        g_CLogMessage.LogMessageNew("Error: " & strSubBasinsAlias & _
                                     " of type " & SubGeoType)
         ValidateRainfall = False
         Exit Function
@@ -1590,12 +1590,12 @@ Module modUpdateHydro
       If intFldIdx = -1 Then
         MsgBox("The sub basins shapefile is missing the 'BasinId' field." & vbCrLf & _
                "Please remedy this error and begin again." & vbCrLf & vbCrLf & _
-               "Filename: " & strBasinAlias & vbCrLf & _
+               "Filename: " & strSubBasinsAlias & vbCrLf & _
                "Path: " & pDS.Workspace.PathName & vbCrLf & _
                "Field name: BasinId", _
                MsgBoxStyle.Exclamation, "Sub Basins Field")
         g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.ValidateRainfall"
-        g_CLogMessage.LogMessageNew("Error: " & strBasinAlias & _
+        g_CLogMessage.LogMessageNew("Error: " & strSubBasinsAlias & _
                                     " has no field named BasinId")
         ValidateRainfall = False
         Exit Function
@@ -1605,12 +1605,12 @@ Module modUpdateHydro
       If pFld.Type <> ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString Then
         MsgBox("The type of the 'BasinId' field in the sub basins shapefile" & vbCrLf & _
                "should be character.  Please remedy this error and begin again." & vbCrLf & vbCrLf & _
-               "Filename: " & strBasinAlias & vbCrLf & _
+               "Filename: " & strSubBasinsAlias & vbCrLf & _
                "Path: " & pDS.Workspace.PathName & vbCrLf & _
                "Field name: BasinId", _
                MsgBoxStyle.Exclamation, "Sub Basins Field")
         g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.ValidateRainfall"
-        g_CLogMessage.LogMessageNew("Error: " & strBasinAlias & _
+        g_CLogMessage.LogMessageNew("Error: " & strSubBasinsAlias & _
                                     " field type is " & pFld.Type)
         ValidateRainfall = False
         Exit Function
@@ -1621,12 +1621,12 @@ Module modUpdateHydro
         MsgBox("The sub basins shapefile is missing the '" & _
                strSubField & "' field." & vbCrLf & _
                "Please remedy this error and begin again." & vbCrLf & vbCrLf & _
-               "Filename: " & strBasinAlias & vbCrLf & _
+               "Filename: " & strSubBasinsAlias & vbCrLf & _
                "Path: " & pDS.Workspace.PathName & vbCrLf & _
                "Field name: " & strSubField, _
                MsgBoxStyle.Exclamation, "Sub Basins Field")
         g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.ValidateRainfall"
-        g_CLogMessage.LogMessageNew("Error: " & strBasinAlias & _
+        g_CLogMessage.LogMessageNew("Error: " & strSubBasinsAlias & _
                                     " has no field named " & strSubField)
         ValidateRainfall = False
         Exit Function
@@ -1636,12 +1636,12 @@ Module modUpdateHydro
       If pFld.Type <> ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString Then
         MsgBox("The type of the '" & strSubField & "' field in the sub basins shapefile" & vbCrLf & _
                "should be character.  Please remedy this error and begin again." & vbCrLf & vbCrLf & _
-               "Filename: " & strBasinAlias & vbCrLf & _
+               "Filename: " & strSubBasinsAlias & vbCrLf & _
                "Path: " & pDS.Workspace.PathName & vbCrLf & _
                "Field name: " & strSubField, _
                MsgBoxStyle.Exclamation, "Sub Basins Field")
         g_CLogMessage.CallingFunction = "UpdateHydro.modUpdateHydro.ValidateRainfall"
-        g_CLogMessage.LogMessageNew("Error: " & strBasinAlias & _
+        g_CLogMessage.LogMessageNew("Error: " & strSubBasinsAlias & _
                                     " field type is " & pFld.Type)
         ValidateRainfall = False
         Exit Function
